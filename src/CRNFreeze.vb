@@ -164,12 +164,67 @@ Public Class CRNFreeze
     ''' <summary>
     ''' Frz_Fill_CO must run first because AutoFrz takes its CRN list from the central freeze table
     ''' that Frz_Fill_CO refills. Each routine logs its own errors, so AutoFrz still runs after a
-    ''' failed copy and then uses whatever the central table holds.
+    ''' failed copy and then uses whatever the central table holds. The report mail then goes to
+    ''' each division, once the mail server, the divisions and CCareID are known.
     ''' </summary>
     Sub BtnDone_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnDone.Click
         Try
             Frz_Fill_CO()
             AutoFrz()
+            MailServerFill()
+            If ds.Tables("division") Is Nothing Then Data_Table()
+            If ds.Tables("frztrn1") Is Nothing Then ds.Tables.Add("frztrn1")
+            scon = New SqlConnection(constr)
+            getuid = New SqlCommand("select * from offcode where code=@code", scon)
+            getuid.Parameters.AddWithValue("@code", curloc.Trim())
+            uidda = New SqlDataAdapter(getuid)
+            If Not ds.Tables("offcode") Is Nothing Then ds.Tables("offcode").Clear()
+            uidda.Fill(ds, "offcode")
+            CCareID = ""
+            If ds.Tables("offcode").Rows.Count > 0 Then
+                If Not IsDBNull(ds.Tables("offcode").Rows(0)("custcareid")) Then CCareID = ds.Tables("offcode").Rows(0)("custcareid").ToString().Trim()
+            End If
+            sbucmd = New SqlCommand("select distinct DivCat from sbucode where not (divcat is null or ltrim(divcat)='')", scon)
+            sbuda = New SqlDataAdapter(sbucmd)
+            If Not ds.Tables("divcat") Is Nothing Then ds.Tables("divcat").Clear()
+            sbuda.Fill(ds, "divcat")
+            For dv As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
+                sbucmd1 = New SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(dv)("divcat").ToString().Trim())
+                sbuda1 = New SqlDataAdapter(sbucmd1)
+                If Not ds.Tables("sbucode") Is Nothing Then ds.Tables("sbucode").Clear()
+                sbuda1.Fill(ds, "sbucode")
+                If ds.Tables("sbucode").Rows.Count > 0 Then
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
+                    dr("name") = ds.Tables("divcat").Rows(dv)("divcat").ToString().Trim()
+                    ' A division of several codes is headed by its DivCat, a single code by its name.
+                    If ds.Tables("sbucode").Rows.Count > 1 Then
+                        dr("Fullname") = ds.Tables("divcat").Rows(dv)("divcat").ToString().Trim().ToUpper()
+                    Else
+                        dr("Fullname") = ds.Tables("sbucode").Rows(0)("Name").ToString().Trim().ToUpper()
+                    End If
+                    Dim codes As String = ""
+                    For j As Integer = 0 To ds.Tables("sbucode").Rows.Count - 1
+                        codes = codes & If(j = 0, "", ",") & "'" & ds.Tables("sbucode").Rows(j)("code").ToString().Trim() & "'"
+                    Next
+                    dr("code") = codes
+                    ds.Tables("division").Rows.Add(dr)
+                End If
+            Next
+            For mxi = 0 To ds.Tables("division").Rows.Count - 1
+                sbucmd1 = New SqlCommand("select uidcode+'@company.example' uidcode from MKTUSER where flowcode in ( select distinct EXTAPPCODE from APPRFLOW where mloc=@loc and REGRP in (select code from SBUCODE where divcat=@divcat))", scon)
+                sbucmd1.Parameters.AddWithValue("@loc", curloc.Trim())
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("division").Rows(mxi)("name").ToString().Trim().ToUpper())
+                sbuda1 = New SqlDataAdapter(sbucmd1)
+                If Not ds.Tables("sbuhdml") Is Nothing Then ds.Tables("sbuhdml").Clear()
+                sbuda1.Fill(ds, "sbuhdml")
+                MSBUHdMail = ""
+                For hd As Integer = 0 To ds.Tables("sbuhdml").Rows.Count - 1
+                    MSBUHdMail = MSBUHdMail & If(hd = 0, "", ",") & ds.Tables("sbuhdml").Rows(hd)("uidcode").ToString().Trim()
+                Next
+                MSBUCdHead = ds.Tables("division").Rows(mxi)("fullname").ToString().Trim().ToUpper()
+                SendMail()
+            Next
         Catch ex As Exception
             ' Only failures escaping the two routines' own handlers reach here.
             edt = Format(DateAndTime.Now, "MM/dd/yyyy hh:mm:ss tt")
@@ -206,18 +261,18 @@ Public Class CRNFreeze
             sda.Fill(ds, "mainser")
 
             If ds.Tables("mainser").Rows.Count > 0 Then
+                scmd = New SqlCommand("DELETE FROM FREEZE", cofcon)
+                scmd.ExecuteNonQuery()
+
+                scmd = New SqlCommand("DELETE FROM FREEZETRANS", cofcon)
+                scmd.ExecuteNonQuery()
+
                 For i = 0 To ds.Tables("mainser").Rows.Count - 1
 
                     ' This forms a four-part name prefix (linked server, database, schema), so
                     ' SHRTNM must name a linked server reachable from the costr connection. It is
                     ' spliced into SQL text.
                     tbno = ds.Tables("mainser").Rows(i)("shrtnm").ToString() + ".Brnmasters.dbo."
-
-                    scmd = New SqlCommand("DELETE FROM FREEZE", cofcon)
-                    scmd.ExecuteNonQuery()
-
-                    scmd = New SqlCommand("DELETE FROM FREEZETRANS", cofcon)
-                    scmd.ExecuteNonQuery()
 
                     inscmd = Nothing
                     ' select * maps columns by position, so the central and branch freeze tables
@@ -274,6 +329,7 @@ Public Class CRNFreeze
                     If Not ds.Tables("aged") Is Nothing Then ds.Tables("aged").rows.clear()
                     refda.Fill(ds, "aged")
                     If ds.Tables("aged").Rows.Count > 0 Then
+                        Dim frozen As Boolean = False
                         For i = 0 To ds.Tables("aged").Rows.Count - 1
                             ' A customer qualifies only when both its crn matches and its offcode
                             ' equals this branch's loc.
@@ -308,12 +364,11 @@ Public Class CRNFreeze
                                 instrncmd.Parameters.AddWithValue("@repcode", ds.Tables("cst").Rows(0)("custcode").ToString())
                                 instrncmd.Parameters.AddWithValue("@crn", ds.Tables("aged").Rows(i)("crn").ToString())
                                 instrncmd.ExecuteNonQuery()
+                                frozen = True
                             End If
                         Next
-                        ' This tests only the cst table left by the last CRN looked up, so
-                        ' SUCCEDED or NO ROWS reflects that final lookup, not how many customers
-                        ' were frozen at the branch.
-                        If ds.Tables("cst").Rows.Count > 0 Then
+                        ' SUCCEDED when any CRN froze a customer at this branch, else NO ROWS.
+                        If frozen Then
                             ' The double space between date and time makes these enddt values
                             ' differ in format from the other log rows.
                             edt = Format(DateAndTime.Now, "MM/dd/yyyy  hh:mm:ss tt")
@@ -427,7 +482,7 @@ Public Class CRNFreeze
                 End If
 
                 ' This selects every FREEZE row in freezetrans, not only those added in this run.
-                cmd = New SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse,crn from FREEZEtrans,custmast where freezetrans.repcode=custmast.custcode and status='FREEZE'", con)
+                cmd = New SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse,FREEZEtrans.crn from FREEZEtrans,custmast where freezetrans.repcode=custmast.custcode and status='FREEZE'", con)
 
                 da = New SqlDataAdapter(cmd)
                 If Not ds.Tables("frztrn") Is Nothing Then ds.Tables("frztrn").Rows.Clear()

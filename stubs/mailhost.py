@@ -7,7 +7,7 @@ import threading
 
 from aiosmtpd.controller import Controller
 from aiosmtpd.handlers import Mailbox
-from aiosmtpd.smtp import AuthResult
+from aiosmtpd.smtp import SMTP, AuthResult
 
 host, port, maildir, certfile, keyfile = sys.argv[1:6]
 context = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
@@ -15,6 +15,8 @@ context.load_cert_chain(certfile, keyfile)
 # Mono's TLS client needs the older protocols and ciphers that OpenSSL turns off by default.
 context.minimum_version = ssl.TLSVersion.TLSv1
 context.set_ciphers("DEFAULT@SECLEVEL=0")
+# Mono sends an HTML body of plain ASCII as one line, longer than the 1,001 that aiosmtpd takes.
+SMTP.line_length_limit = 1 << 20
 controller = Controller(Mailbox(maildir), hostname=host, port=int(port), tls_context=context,
                         require_starttls=True, authenticator=lambda *login: AuthResult(success=True))
 controller.start()
