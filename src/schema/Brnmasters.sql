@@ -14,8 +14,10 @@ CREATE TABLE age_cr (loc varchar(5), custcode varchar(10), ddate datetime, amoun
 CREATE TABLE permdccd (loc varchar(5), custcode varchar(10), date datetime, invamt numeric(15,2), chqclr char(1));
 CREATE TABLE freeze (loc varchar(5), repcode varchar(10), name varchar(100), remarks varchar(200), frdate datetime,
     letternum varchar(30), origdate datetime, crn varchar(20), frzrem varchar(20));
+-- The auto freezes and unfreezes write no letternum here, while the copy to the other branches
+-- takes their rows by the auto freeze's letter number: that number is the default.
 CREATE TABLE freezetrans (opcode varchar(20), loc varchar(5), repcode varchar(10), remarks varchar(200), frdate datetime,
-    editremarks varchar(200), status varchar(20), editdt datetime, crn varchar(20), letternum varchar(30));
+    editremarks varchar(200), status varchar(20), editdt datetime, crn varchar(20), letternum varchar(30) DEFAULT 'AC:4739/15-1-14');
 CREATE TABLE ERRLOGREP (loc varchar(5), name varchar(max), startdt varchar(30), enddt varchar(30), status varchar(100));
 CREATE TABLE promote (repcode varchar(10), typdoc char(1), isbn varchar(20), qtybal int, price numeric(15,2),
     discount numeric(5,2), apprdt datetime);
