@@ -73,7 +73,8 @@ case "${1:-}" in
     psql_ -d postgres -c "drop database if exists freezeunfreeze_tests with (force)" -c "create database freezeunfreeze_tests"
     start_standin
     status=0
-    xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe \
+    packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+    xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
       tests/FreezeUnfreeze.Tests/bin/Debug/net48/FreezeUnfreeze.Tests.dll -parallel none 2>/dev/null | tee "$state/tests.log" || status=$?
     # Stop the stand-in of the test database, so that the programs' runs get their own again.
     pkill -f "dotnet $standin" || true
