@@ -226,7 +226,7 @@ Public Class CRNFreeze
                 SendMail()
             Next
         Catch ex As Exception
-            ' Only failures escaping the two routines' own handlers reach here.
+            ' Only failures escaping the routines' own handlers, or of the division lookups, reach here.
             edt = Format(DateAndTime.Now, "MM/dd/yyyy hh:mm:ss tt")
             edcmd = Nothing
             con = Nothing

@@ -227,7 +227,9 @@ Class TdsSession
                                   For Each name In names
                                       Dim value As String = Nothing
                                       If values Is Nothing OrElse Not values.TryGetValue(name, value) Then Throw New ArgumentException("Must declare the scalar variable """ & name & """.")
-                                      command.Parameters.Add(New NpgsqlParameter With {.NpgsqlDbType = NpgsqlDbType.Unknown, .Value = If(value, CObj(DBNull.Value))})
+                                      ' Unknown-typed, so that PostgreSQL reads the text as the column's type (dates too);
+                                      ' trailing spaces go, since SQL Server's text comparisons ignore them.
+                                      command.Parameters.Add(New NpgsqlParameter With {.NpgsqlDbType = NpgsqlDbType.Unknown, .Value = If(value Is Nothing, CObj(DBNull.Value), value.TrimEnd(" "c))})
                                   Next
                                   Using reader = command.ExecuteReader()
                                       Do
