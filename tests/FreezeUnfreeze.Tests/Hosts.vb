@@ -107,7 +107,12 @@ Public Module Hosts
         End Using
     End Sub
 
+    ' The first column of sql's rows.
+    Function Values(database As String, sql As String, ParamArray parameters As Object()) As String()
+        Return Query(database, sql, parameters).Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray()
+    End Function
+
     Function Log(database As String, name As String) As String()
-        Return Query(database, "select status from ERRLOGREP where name like @p0", name).Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray()
+        Return Values(database, "select status from ERRLOGREP where name like @p0", name)
     End Function
 End Module

@@ -32,18 +32,23 @@ Public Class JobTests
         Insert("Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"}, {"01", "C004", "Name of C004", "AC:4739/15-1-14"})
         Insert("Brnmasters", "age_dr", {"01", "C003", DaysAgo(30), "2000"}, {"01", "C004", DaysAgo(30), "2000"}, {"01", "C004", DaysAgo(200), "3000"})
         Run("FreezeUnfreeze.exe")
-        Assert.Equal({"C004"}, Query("Brnmasters", "select repcode from freeze").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"C004"}, Values("Brnmasters", "select repcode from freeze"))
         Assert.Equal(1, Query("Brnmasters", "select * from freezetrans where repcode='C003' and opcode='AUTOUNFRZ' and status='UNFREEZE'").Rows.Count)
         Assert.Equal({"SUCCEDED"}, Log("Brnmasters", "UNFREEZE"))
     End Sub
 
-    <Fact>
-    Sub Job03_TheFreezeUnfreezeReportGoesToTheDivision()
+    ' C001, overdue, to be frozen, and C003, frozen before, to be unfrozen.
+    Shared Sub FreezeAndUnfreeze()
         Reset()
         Customer("Brnmasters", "C001", "01", 180, 1000, 5000)
         Customer("Brnmasters", "C003", "01", 180, 1000, 2000)
         Insert("Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"})
         Insert("Brnmasters", "age_dr", {"01", "C001", DaysAgo(200), "5000"}, {"01", "C003", DaysAgo(30), "2000"})
+    End Sub
+
+    <Fact>
+    Sub Job03_TheFreezeUnfreezeReportGoesToTheDivision()
+        FreezeAndUnfreeze()
         Run("FreezeUnfreeze.exe")
         Dim mail = MailAbout("Hyderabad Branch - Customers (BOOKS) Accounts Auto Freeze / Auto Unfreeze for the day")
         Assert.Equal("exec1@lanvador.example", mail.To)
@@ -57,17 +62,13 @@ Public Class JobTests
 
     <Fact>
     Sub Job04_TheDaysFreezesAndUnfreezesReachTheOtherBranch()
-        Reset()
-        Customer("Brnmasters", "C001", "01", 180, 1000, 5000)
-        Customer("Brnmasters", "C003", "01", 180, 1000, 2000)
-        Insert("Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"})
-        Insert("Brnmasters", "age_dr", {"01", "C001", DaysAgo(200), "5000"}, {"01", "C003", DaysAgo(30), "2000"})
+        FreezeAndUnfreeze()
         Customer("BR02.Brnmasters", "C001", "02", 180, 1000)
         Customer("BR02.Brnmasters", "C003", "02", 180, 1000)
         Insert("BR02.Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"})
         Run("FreezeUnfreeze.exe")
-        Assert.Equal({"C001"}, Query("BR02.Brnmasters", "select repcode from freeze").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
-        Assert.Equal({"AUTOFREEZE", "AUTOUNFRZ"}, Query("BR02.Brnmasters", "select opcode from freezetrans order by opcode").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"C001"}, Values("BR02.Brnmasters", "select repcode from freeze"))
+        Assert.Equal({"AUTOFREEZE", "AUTOUNFRZ"}, Values("BR02.Brnmasters", "select opcode from freezetrans order by opcode"))
     End Sub
 
     <Fact>
@@ -84,7 +85,7 @@ Public Class JobTests
         Assert.Contains("exec1@lanvador.example", mail.Cc)
         Assert.Contains(Cell("C005") & "</td><td align ='center' width= '250'> " & Cell("Name of C005"), mail.Body)
         Assert.Contains(Cell("4,900.00"), mail.Body)
-        Assert.Equal({"10,11-SUCCEDED"}, Query("Brnmasters", "select status from ERRLOGREP where name='ADV FREEZE'").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"10,11-SUCCEDED"}, Log("Brnmasters", "ADV FREEZE"))
     End Sub
 
     <Fact>
@@ -181,8 +182,8 @@ Public Class JobTests
     Sub Job11_TheCentralTablesGatherEveryBranch()
         CrnBranches()
         Run("CRNFreeze.exe")
-        Assert.Equal({"C020", "D020"}, Query("CoMasters", "select repcode from FREEZE order by repcode").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
-        Assert.Equal({"C020", "D020"}, Query("CoMasters", "select repcode from FREEZETRANS order by repcode").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"C020", "D020"}, Values("CoMasters", "select repcode from FREEZE order by repcode"))
+        Assert.Equal({"C020", "D020"}, Values("CoMasters", "select repcode from FREEZETRANS order by repcode"))
     End Sub
 
     <Fact>
@@ -194,7 +195,7 @@ Public Class JobTests
         Assert.Equal({"CRNB", "CRN FREEZE", "CRNFRZ"}, at01.Rows(0).ItemArray.Select(Function(v) v.ToString()).ToArray())
         Assert.Equal("CRNA", Query("BR02.Brnmasters", "select crn from freeze where repcode='D021'").Rows(0)(0))
         Assert.Equal(1, Query("BR02.Brnmasters", "select * from freezetrans where repcode='D021' and opcode='AUTOFREEZE' and status='FREEZE'").Rows.Count)
-        Assert.Equal({"01 SUCCEDED", "02 SUCCEDED", "03 NO ROWS"}, Query("CoMasters", "select loc+' '+status from ERRLOGREP where name like 'CRNFREEZE%' order by loc").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"01 SUCCEDED", "02 SUCCEDED", "03 NO ROWS"}, Values("CoMasters", "select loc+' '+status from ERRLOGREP where name like 'CRNFREEZE%' order by loc"))
     End Sub
 
     <Fact>

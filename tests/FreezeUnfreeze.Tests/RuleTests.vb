@@ -10,7 +10,7 @@ Public Class RuleTests
         Insert("Brnmasters", "age_dr", {"01", "A", DaysAgo(180), "1001"}, {"01", "B", DaysAgo(179), "5000"}, {"01", "C", DaysAgo(180), "1000"}, {"01", "D", DaysAgo(400), "5000"})
         Insert("Brnmasters", "permdccd", {"01", "E", DaysAgo(180), "1001", "T"}, {"01", "F", DaysAgo(200), "5000", "F"})
         JobTests.Branch01().Button1_Click(New Object, New EventArgs)
-        Assert.Equal({"A", "E"}, Query("Brnmasters", "select repcode from freeze order by repcode").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"A", "E"}, Values("Brnmasters", "select repcode from freeze order by repcode"))
     End Sub
 
     <Fact>
@@ -43,6 +43,6 @@ Public Class RuleTests
         Insert("Brnmasters2324", "artrans", {"01", "C012", DaysAgo(100)})
         Insert("Brnmasters2526", "artrans", {"01", "C013", DaysAgo(100)})
         JobTests.Branch01().CustNoTrnsFrzAbv18Mths_Click(New Object, New EventArgs)
-        Assert.Equal({"C013"}, Query("Brnmasters", "select repcode from freeze").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal({"C013"}, Values("Brnmasters", "select repcode from freeze"))
     End Sub
 End Class
