@@ -29,6 +29,11 @@ start_standin() {
   await 14330
 }
 
+stop_standin() {
+  pkill -f "dotnet $standin" || true
+  for _ in $(seq 50); do listening 14330 || return 0; sleep 0.1; done
+}
+
 hosts() {
   if ! listening 55432; then
     if [ ! -s "$state/pg/PG_VERSION" ]; then
@@ -69,7 +74,7 @@ case "${1:-}" in
     hosts
     # The tests make their databases themselves, in a database of their own.
     export STANDIN_PG="${STANDIN_PG/Database=freezeunfreeze/Database=freezeunfreeze_tests}"
-    pkill -f "dotnet $standin" || true
+    stop_standin
     psql_ -d postgres -c "drop database if exists freezeunfreeze_tests with (force)" -c "create database freezeunfreeze_tests"
     start_standin
     status=0
@@ -77,7 +82,7 @@ case "${1:-}" in
     xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
       tests/FreezeUnfreeze.Tests/bin/Debug/net48/FreezeUnfreeze.Tests.dll -parallel none 2>/dev/null | tee "$state/tests.log" || status=$?
     # Stop the stand-in of the test database, so that the programs' runs get their own again.
-    pkill -f "dotnet $standin" || true
+    stop_standin
     grep -Eo 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' "$state/tests.log" | tail -n 1 |
       awk -F'[:,] *' '{ print $2 - $4 - $6 " passed, " $4 + $6 " failed" }'
     exit $status ;;
