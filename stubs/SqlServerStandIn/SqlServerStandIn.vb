@@ -27,15 +27,20 @@ Module SqlServerStandIn
         Return conn
     End Function
 
+    ' A database is a schema, made at its first login or load.
+    Sub MakeDatabase(database As String, translator As TSqlTranslator)
+        Using conn = Connect("master", translator)
+            Call New NpgsqlCommand("CREATE SCHEMA IF NOT EXISTS " & translator.SchemaOf(database), conn).ExecuteNonQuery()
+        End Using
+    End Sub
+
     Sub Main(args As String())
         Dim translator As New TSqlTranslator(Setting("STANDIN_SERVER", "SQLSRV"))
         Using conn = Connect("master", translator)
             Call New NpgsqlCommand(TSqlTranslator.Prelude, conn).ExecuteNonQuery()
         End Using
         If args.Length = 3 AndAlso args(0) = "load" Then
-            Using conn = Connect("master", translator)
-                Call New NpgsqlCommand("CREATE SCHEMA IF NOT EXISTS " & translator.SchemaOf(args(1)), conn).ExecuteNonQuery()
-            End Using
+            MakeDatabase(args(1), translator)
             Using conn = Connect(args(1), translator)
                 Call New NpgsqlCommand(translator.Translate(File.ReadAllText(args(2)), New List(Of String)), conn).ExecuteNonQuery()
             End Using
@@ -147,9 +152,7 @@ Class TdsSession
         Dim offset = BitConverter.ToUInt16(p, 68)
         Dim length = BitConverter.ToUInt16(p, 70)
         If length > 0 Then database = Encoding.Unicode.GetString(p, offset, length * 2)
-        Using conn = Connect("master", translator)
-            Call New NpgsqlCommand("CREATE SCHEMA IF NOT EXISTS " & translator.SchemaOf(database), conn).ExecuteNonQuery()
-        End Using
+        MakeDatabase(database, translator)
         Return Tokens(Sub(w)
                           Dim program = "SQL Server stand-in"
                           w.Write(CByte(&HAD))
