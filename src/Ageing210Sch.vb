@@ -17,7 +17,7 @@ Partial Public Class Ageing210Sch
     Dim amtval As Double
     Public MCurloc As String
     Dim tconstr, dayval, FEMAIL, fPWD, temail, CCMAIL, bccmail, desgval, ttval, MSBUHdMail, MSBUCdHead As String, TOexecmail, CCexecmail As String, CCareID As String
-    Dim sdt, edt As String
+    Dim sdt, edt, frzsdt As String
     Dim cmd, cmd1, dcmd, getcmd, bcmd, refcmd, inscmd, edcmd, instrncmd, delfrz, instrncmd1, descmd As SqlClient.SqlCommand
     Dim sbucmd, sbucmd1, getuid, scmd, fcmd As SqlClient.SqlCommand
     Dim da, da1, dda, getda, bda, refda, desda As SqlClient.SqlDataAdapter
@@ -60,6 +60,7 @@ Partial Public Class Ageing210Sch
                 PrvYrDBNM = con.Database
             end if
           End if
+            con.Close()
         Catch ex As Exception
             edt = Format(DateTime.Now, "MM/dd/yyyy hh:mm:ss tt")
             edcmd = Nothing
@@ -244,6 +245,7 @@ Partial Public Class Ageing210Sch
                 EXdbstr = ""
             End If
             scon.Close()
+            cofcon.Close()
 
             con = Nothing
             con = New SqlClient.SqlConnection(constr)
@@ -307,6 +309,7 @@ Partial Public Class Ageing210Sch
                 Next
             End If
         Catch ex As Exception
+            If Not cofcon Is Nothing Then cofcon.Close()
             edt = Format(DateTime.Now, "MM/dd/yyyy hh:mm:ss tt")
             edcmd = Nothing
             con = Nothing
@@ -323,6 +326,7 @@ Partial Public Class Ageing210Sch
     Public Sub AutoFrz()
         Try
             sdt = Format(DateTime.Now, "MM/dd/yyyy  hh:mm:ss tt")
+            frzsdt = sdt
             con = Nothing
             con = New SqlClient.SqlConnection(constr)
             con.Open()
@@ -440,7 +444,8 @@ Partial Public Class Ageing210Sch
                     End If
                     getda.Fill(ds, "cst1")
                     dayval = ds.Tables("cst1").Rows(0)("ufzdays").ToString
-                    delfrz = New SqlClient.SqlCommand("delete freeze where repcode=@repcode and letternum='AC:4739/15-1-14'", con)
+                    delfrz = New SqlClient.SqlCommand("delete freeze where loc=@loc and repcode=@repcode and letternum='AC:4739/15-1-14'", con)
+                    delfrz.Parameters.AddWithValue("@loc", MCurloc.ToString())
                     delfrz.Parameters.AddWithValue("@repcode", ds.Tables("aged1").Rows(i)("custcode").ToString)
                     delfrz.ExecuteNonQuery()
                     instrncmd = Nothing
@@ -539,8 +544,9 @@ Partial Public Class Ageing210Sch
                     CCMAIL = ds.Tables("offcd").Rows(0)("fzmail").ToString & "," & ds.Tables("offcd").Rows(0)("acctemail").ToString & "," & ds.Tables("offcd").Rows(0)("stocksid").ToString
                     CCMAIL = CCMAIL & "," & ds.Tables("offcd").Rows(0)("rmmail").ToString
                 End If
-                cmd = New SqlClient.SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse from FREEZEtrans,custmast where freezetrans.repcode=custmast.custcode and FRDATE>=@sdt and status='FREEZE'", con)
-                cmd.Parameters.AddWithValue("@sdt", sdt.Trim)
+                cmd = New SqlClient.SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse from FREEZEtrans,custmast where custmast.offcode=@loc and freezetrans.repcode+freezetrans.loc=custmast.custcode+custmast.offcode and FRDATE>=@sdt and status='FREEZE'", con)
+                cmd.Parameters.AddWithValue("@loc", If(MCurloc, ""))
+                cmd.Parameters.AddWithValue("@sdt", frzsdt.Trim)
                 da = New SqlClient.SqlDataAdapter(cmd)
                 If Not ds.Tables("frztrn") Is Nothing Then
                     ds.Tables("frztrn").Rows.Clear()
@@ -625,7 +631,7 @@ Partial Public Class Ageing210Sch
                     End While
                 Next
 
-                If DateTime.Now.ToString("tt") = "AM" Then
+                If DateTime.Now.Hour < 12 Then
                     ttval = "Morning"
                 Else
                     ttval = "Evening"
@@ -705,7 +711,7 @@ Partial Public Class Ageing210Sch
             con = Nothing
             con = New SqlClient.SqlConnection(constr)
             con.Open()
-            refcmd = New SqlClient.SqlCommand("select C.OFFCODE LOC,C.custcode,c.name,c.sbutyp,crperiod,fzuzrsmse,overdue=(case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>CRPERIOD)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode))  end),Outstand=(select sum(a.amount) from age_Dr a where (a.custcode=c.custcode and a.loc=c.offcode))-(select sum(a.amount) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode)),D1to120=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and (datediff(day,ddate,getdate())<=120))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and (datediff(day,ddate,getdate())<=120)) end,D121to180=case when (not (custcode is null or ltrim(custcode)=''))then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>120) and (datediff(day,ddate,getdate())<=180)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>120) and (datediff(day,ddate,getdate())<=180)))  end,D181to198=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>180) and (datediff(day,ddate,getdate())<=198)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>180) and (datediff(day,ddate,getdate())<=198)))  end,D199to200=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>198) and (datediff(day,ddate,getdate())<=200)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>198) and (datediff(day,ddate,getdate())<=200)))  end,D201to210=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>200) and (datediff(day,ddate,getdate())<=210)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>200) and (datediff(day,ddate,getdate())<=210)))  end, Dabv210=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>210)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>210)))  end from custmast c where custcode in (select CUSTCODE from age_dr where custcode in (select custcode from custmast where sbutyp in (" & ds.Tables("division").Rows(mxi)("code").ToString.Trim & ")) and amount>0 and datediff(day,ddate,dateadd(day,10,getdate()))>=(select fzdays from custmast where (custcode=age_dr.custcode and offcode=age_dr.loc)) and not CUSTCODE in(select REPCODE from FREEZE) and not CUSTCODE " &
+            refcmd = New SqlClient.SqlCommand("select C.OFFCODE LOC,C.custcode,c.name,c.sbutyp,crperiod,fzuzrsmse,overdue=(case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>CRPERIOD)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode))  end),Outstand=(select isnull(sum(a.amount),0) from age_Dr a where (a.custcode=c.custcode and a.loc=c.offcode))-(select isnull(sum(a.amount),0) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode)),D1to120=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and (datediff(day,ddate,getdate())<=120))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and (datediff(day,ddate,getdate())<=120)) end,D121to180=case when (not (custcode is null or ltrim(custcode)=''))then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>120) and (datediff(day,ddate,getdate())<=180)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>120) and (datediff(day,ddate,getdate())<=180)))  end,D181to198=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>180) and (datediff(day,ddate,getdate())<=198)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>180) and (datediff(day,ddate,getdate())<=198)))  end,D199to200=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>198) and (datediff(day,ddate,getdate())<=200)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>198) and (datediff(day,ddate,getdate())<=200)))  end,D201to210=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>200) and (datediff(day,ddate,getdate())<=210)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>200) and (datediff(day,ddate,getdate())<=210)))  end, Dabv210=case when (not (custcode is null or ltrim(custcode)='')) then (select convert(decimal(18,2),isnull(sum(amount),0)) from age_dr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>210)))-(select convert(decimal(18,2),isnull(sum(amount),0)) from age_cr a where (a.custcode=c.custcode and a.loc=c.offcode) and ((datediff(day,ddate,getdate())>210)))  end from custmast c where custcode in (select CUSTCODE from age_dr where custcode in (select custcode from custmast where sbutyp in (" & ds.Tables("division").Rows(mxi)("code").ToString.Trim & ")) and amount>0 and datediff(day,ddate,dateadd(day,10,getdate()))>=(select fzdays from custmast where (custcode=age_dr.custcode and offcode=age_dr.loc)) and not CUSTCODE in(select REPCODE from FREEZE) and not CUSTCODE " &
                                                 "in (select custcode from custmast where fzdays=0 and fzamt=0) " &
                                          "group by custcode,loc having sum(amount)>(select fzamt from custmast where (custcode=age_dr.custcode and offcode=age_dr.loc)))", con)
             refda = New SqlClient.SqlDataAdapter(refcmd)
@@ -980,7 +986,7 @@ Partial Public Class Ageing210Sch
                             End If
                         End While
                     Next
-                    If DateTime.Now.ToString("tt") = "AM" Then
+                    If DateTime.Now.Hour < 12 Then
                         ttval = "Morning"
                     Else
                         ttval = "Evening"
@@ -1228,7 +1234,7 @@ Partial Public Class Ageing210Sch
                         Next
                     End If
 
-                    If DateTime.Now.ToString("tt") = "AM" Then
+                    If DateTime.Now.Hour < 12 Then
                         ttval = "Morning"
                     Else
                         ttval = "Evening"
@@ -1406,7 +1412,7 @@ Partial Public Class Ageing210Sch
                         Next
                     End If
 
-                    If DateTime.Now.ToString("tt") = "AM" Then
+                    If DateTime.Now.Hour < 12 Then
                         ttval = "Morning"
                     Else
                         ttval = "Evening"
@@ -1780,7 +1786,7 @@ Partial Public Class Ageing210Sch
                     fzbody = fzbody & "<td align ='center' width= '150'> <font color='maroon'>" & ds.Tables("appaged").Rows(i)("netvalue").ToString.Trim & "</font></td>"
                     fzbody = fzbody & "</tr>"
                 Next
-                If DateTime.Now.ToString("tt") = "AM" Then
+                If DateTime.Now.Hour < 12 Then
                     ttval = "Morning"
                 Else
                     ttval = "Evening"
@@ -2050,7 +2056,7 @@ Partial Public Class Ageing210Sch
                     fzbody = fzbody & "<td align ='center' width= '150'> <font color='maroon'>" & ds.Tables("aged").Rows(i)("netvalue").ToString.Trim & "</font></td>"
                     fzbody = fzbody & "</tr>"
                 Next
-                If DateTime.Now.ToString("tt") = "AM" Then
+                If DateTime.Now.Hour < 12 Then
                     ttval = "Morning"
                 Else
                     ttval = "Evening"

@@ -95,6 +95,7 @@ Public Class CRNFreeze
                     PrvYrDBNM = con.Database
                 End If
             End If
+            con.Close()
         Catch ex As Exception
             ' These handlers log through constr, while BtnDone_Click, Frz_Fill_CO and AutoFrz log
             ' through costr, so error rows go through two different connection strings.
@@ -292,6 +293,7 @@ Public Class CRNFreeze
             End If
             cofcon.Close()
         Catch ex As Exception
+            If Not cofcon Is Nothing Then cofcon.Close()
             edt = Format(DateAndTime.Now, "MM/dd/yyyy hh:mm:ss tt")
             edcmd = Nothing
             con = Nothing
@@ -331,9 +333,9 @@ Public Class CRNFreeze
                     If ds.Tables("aged").Rows.Count > 0 Then
                         Dim frozen As Boolean = False
                         For i = 0 To ds.Tables("aged").Rows.Count - 1
-                            ' A customer qualifies only when both its crn matches and its offcode
-                            ' equals this branch's loc.
-                            getcmd = New SqlCommand("select * from " & tbno & "custmast where crn=@crn and offcode=@offcode", cofcon)
+                            ' A customer qualifies only when its crn matches, its offcode equals
+                            ' this branch's loc and it is not frozen there yet.
+                            getcmd = New SqlCommand("select * from " & tbno & "custmast where crn=@crn and offcode=@offcode and not custcode in (select repcode from " & tbno & "freeze where loc=@offcode)", cofcon)
                             getcmd.Parameters.AddWithValue("@crn", ds.Tables("aged").Rows(i)("crn").ToString())
                             getcmd.Parameters.AddWithValue("@offcode", tloc)
                             getda = New SqlDataAdapter(getcmd)
@@ -394,6 +396,7 @@ Public Class CRNFreeze
             End If
             cofcon.Close()
         Catch ex As Exception
+            If Not cofcon Is Nothing Then cofcon.Close()
             ' The message box blocks until someone closes it, so in an unattended start-up run the
             ' error row is written only after that.
             MsgBox(ex.ToString())
@@ -481,8 +484,10 @@ Public Class CRNFreeze
                     CCMAIL = CCMAIL & "," & ds.Tables("offcd").Rows(0)("rmmail").ToString()
                 End If
 
-                ' This selects every FREEZE row in freezetrans, not only those added in this run.
-                cmd = New SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse,FREEZEtrans.crn from FREEZEtrans,custmast where freezetrans.repcode=custmast.custcode and status='FREEZE'", con)
+                ' This selects every FREEZE row of this location in freezetrans, not only those added
+                ' in this run.
+                cmd = New SqlCommand("select FREEZEtrans.repcode,name,fzuzrsmse,FREEZEtrans.crn from FREEZEtrans,custmast where custmast.offcode=@loc and freezetrans.repcode+freezetrans.loc=custmast.custcode+custmast.offcode and status='FREEZE'", con)
+                cmd.Parameters.AddWithValue("@loc", curloc.Trim())
 
                 da = New SqlDataAdapter(cmd)
                 If Not ds.Tables("frztrn") Is Nothing Then ds.Tables("frztrn").Rows.Clear()
@@ -499,7 +504,7 @@ Public Class CRNFreeze
                     Next
                 End If
 
-                If DateTime.Now.ToString("tt") = "AM" Then
+                If DateTime.Now.Hour < 12 Then
                     ttval = "Morning"
                 Else
                     ttval = "Evening"
@@ -573,6 +578,9 @@ Public Class CRNFreeze
                 edcmd.ExecuteNonQuery()
             End Try
 
+            con.Close()
+            message.Dispose()
+            mailClient.Dispose()
             message = Nothing
 
 

@@ -31,9 +31,8 @@ Module ConnectModule
                     ' each call.
                     Ageing.MCurloc = ds.Tables("curlocfill").Rows(i).Item("loc").ToString.Trim
                     Ageing.Button1_Click(New Object, New EventArgs)
-                    ' Compares the current culture's AM designator, so this branch runs only where
-                    ' it reads "AM".
-                    If Date.Now.ToString("tt") = "AM" Then
+                    ' Mornings only: before noon by this machine's clock.
+                    If Date.Now.Hour < 12 Then
                         Ageing.Button2_Click(New Object, New EventArgs)
                         ' Level 1 covers requests 4 to 10 days old (7 qualifies, 11 goes to level
                         ' 2).

@@ -29,10 +29,12 @@ Public Class JobTests
         Reset()
         Customer("Brnmasters", "C003", "01", 180, 1000, 2000)
         Customer("Brnmasters", "C004", "01", 180, 1000, 5000)
-        Insert("Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"}, {"01", "C004", "Name of C004", "AC:4739/15-1-14"})
+        ' C003 is frozen at location 02 too, which its unfreeze at 01 leaves.
+        Insert("Brnmasters", "freeze(loc,repcode,name,letternum)", {"01", "C003", "Name of C003", "AC:4739/15-1-14"}, {"01", "C004", "Name of C004", "AC:4739/15-1-14"},
+               {"02", "C003", "Name of C003", "AC:4739/15-1-14"})
         Insert("Brnmasters", "age_dr", {"01", "C003", DaysAgo(30), "2000"}, {"01", "C004", DaysAgo(30), "2000"}, {"01", "C004", DaysAgo(200), "3000"})
         Run("FreezeUnfreeze.exe")
-        Assert.Equal({"C004"}, Values("Brnmasters", "select repcode from freeze"))
+        Assert.Equal({"01C004", "02C003"}, Values("Brnmasters", "select loc+repcode from freeze order by loc"))
         Assert.Equal(1, Query("Brnmasters", "select * from freezetrans where repcode='C003' and opcode='AUTOUNFRZ' and status='UNFREEZE'").Rows.Count)
         Assert.Equal({"SUCCEDED"}, Log("Brnmasters", "UNFREEZE"))
     End Sub
@@ -49,6 +51,9 @@ Public Class JobTests
     <Fact>
     Sub Job03_TheFreezeUnfreezeReportGoesToTheDivision()
         FreezeAndUnfreeze()
+        ' Each freezetrans row takes over a second, so the unfreeze step starts seconds after the freeze.
+        Query("Brnmasters", "create or replace function slow_row() returns trigger language plpgsql as 'begin perform pg_sleep(1.1); return new; end';" &
+              "create trigger slow_row after insert on freezetrans for each row execute function slow_row()")
         Run("FreezeUnfreeze.exe")
         Dim mail = MailAbout("Hyderabad Branch - Customers (BOOKS) Accounts Auto Freeze / Auto Unfreeze for the day")
         Assert.Equal("exec1@lanvador.example", mail.To)
@@ -77,14 +82,18 @@ Public Class JobTests
         Customer("Brnmasters", "C005", "01", 180, 1000, 4900)
         Insert("Brnmasters", "age_dr", {"01", "C005", DaysAgo(175), "5000"})
         Insert("Brnmasters", "age_cr", {"01", "C005", DaysAgo(5), "100"})
+        ' C015 has no credit entries.
+        Customer("Brnmasters", "C015", "01", 180, 1000, 5000)
+        Insert("Brnmasters", "age_dr", {"01", "C015", DaysAgo(175), "5000"})
         Dim ageing = Branch01()
         ageing.Button1_Click(New Object, New EventArgs)
         ageing.Button2_Click(New Object, New EventArgs)
         Dim mail = MailAbout("Hyderabad Branch - BOOKS Div. Customers Would Go On Credit Hold in Next 10 Days")
-        Assert.Equal("c005.rep@lanvador.example", mail.To)
+        Assert.Equal("c005.rep@lanvador.example, c015.rep@lanvador.example", mail.To)
         Assert.Contains("exec1@lanvador.example", mail.Cc)
         Assert.Contains(Cell("C005") & "</td><td align ='center' width= '250'> " & Cell("Name of C005"), mail.Body)
         Assert.Contains(Cell("4,900.00"), mail.Body)
+        Assert.Contains(Cell("C015"), mail.Body)
         Assert.Equal({"10,11-SUCCEDED"}, Log("Brnmasters", "ADV FREEZE"))
     End Sub
 
@@ -196,6 +205,10 @@ Public Class JobTests
         Assert.Equal("CRNA", Query("BR02.Brnmasters", "select crn from freeze where repcode='D021'").Rows(0)(0))
         Assert.Equal(1, Query("BR02.Brnmasters", "select * from freezetrans where repcode='D021' and opcode='AUTOFREEZE' and status='FREEZE'").Rows.Count)
         Assert.Equal({"01 SUCCEDED", "02 SUCCEDED", "03 NO ROWS"}, Values("CoMasters", "select loc+' '+status from ERRLOGREP where name like 'CRNFREEZE%' order by loc"))
+        ' A second run adds no freeze to the customers frozen by the first.
+        Run("CRNFreeze.exe")
+        Assert.Equal({"C021"}, Values("Brnmasters", "select repcode from freeze where crn='CRNB'"))
+        Assert.Equal({"D021"}, Values("BR02.Brnmasters", "select repcode from freezetrans where crn='CRNA'"))
     End Sub
 
     <Fact>
