@@ -6,11 +6,11 @@ Imports System.Net.Mail
 
 Partial Public Class Ageing210Sch
     Inherits System.Windows.Forms.Form
-    Dim constr As String = New [String](System.Configuration.ConfigurationSettings.AppSettings("constring"))
-    Dim costr As String = New [String](System.Configuration.ConfigurationSettings.AppSettings("costring"))
-    Dim curnm As String = New [String](System.Configuration.ConfigurationSettings.AppSettings("CurName"))
-    Dim cmpnm As String = New [String](System.Configuration.ConfigurationSettings.AppSettings("CompName"))
-    Dim shrtnm As String = New [String](System.Configuration.ConfigurationSettings.AppSettings("ShrtNm"))
+    Dim constr As String = New String(ConfigurationSettings.AppSettings("constring"))
+    Dim costr As String = New String(ConfigurationSettings.AppSettings("costring"))
+    Dim curnm As String = New String(ConfigurationSettings.AppSettings("CurName"))
+    Dim cmpnm As String = New String(ConfigurationSettings.AppSettings("CompName"))
+    Dim shrtnm As String = New String(ConfigurationSettings.AppSettings("ShrtNm"))
     Dim cofcon As New SqlConnection(costr)
     Dim ds As New DataSet
     Dim i, bi, mxi, l, r As Integer

@@ -9,12 +9,12 @@ Public Class CRNFreeze
     ''' Settings are read once when the form is constructed, so a changed config takes effect only
     ''' on a fresh start.
     ''' </summary>
-    Dim constr As String = New String(CType(ConfigurationSettings.AppSettings("constring"), Char()))
-    Dim costr As String = New String(CType(ConfigurationSettings.AppSettings("costring"), Char()))
-    Dim curloc As String = New String(CType(ConfigurationSettings.AppSettings("CurLoc"), Char()))
-    Dim curnm As String = New String(CType(ConfigurationSettings.AppSettings("CurName"), Char()))
-    Dim cmpnm As String = New String(CType(ConfigurationSettings.AppSettings("CompName"), Char()))
-    Dim shrtnm As String = New String(CType(ConfigurationSettings.AppSettings("ShrtNm"), Char()))
+    Dim constr As String = New String(ConfigurationSettings.AppSettings("constring"))
+    Dim costr As String = New String(ConfigurationSettings.AppSettings("costring"))
+    Dim curloc As String = New String(ConfigurationSettings.AppSettings("CurLoc"))
+    Dim curnm As String = New String(ConfigurationSettings.AppSettings("CurName"))
+    Dim cmpnm As String = New String(ConfigurationSettings.AppSettings("CompName"))
+    Dim shrtnm As String = New String(ConfigurationSettings.AppSettings("ShrtNm"))
     Dim cofcon As New SqlConnection(costr)
     Dim ds As New DataSet
     ''' <summary>
