@@ -155,15 +155,14 @@ Partial Public Class Ageing210Sch
             For i As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
                 Dim sbutypval As String = ""
                 sbucmd1 = New SqlClient.SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
-                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.Trim)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim)
                 sbuda1 = New SqlClient.SqlDataAdapter(sbucmd1)
                 If Not ds.Tables("sbucode") Is Nothing Then
                     ds.Tables("sbucode").Clear()
                 End If
                 sbuda1.Fill(ds, "sbucode")
                 If ds.Tables("sbucode").Rows.Count > 0 Then
-                    Dim dr As DataRow = Nothing
-                    dr = ds.Tables("division").NewRow()
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
                     dr("name") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim
                     If ds.Tables("sbucode").Rows.Count > 1 Then
                         dr("Fullname") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.ToUpper
@@ -362,7 +361,7 @@ Partial Public Class Ageing210Sch
                     amtval = Double.Parse(ds.Tables("cst").Rows(0)("fzamt").ToString)
                     inscmd = Nothing
                     inscmd = New SqlClient.SqlCommand("insert into freeze (loc,repcode,name,remarks,frdate,letternum,origdate) values (@loc,@repcode,@name,@remarks,GETDATE(),'AC:4739/15-1-14',GETDATE())", con)
-                    inscmd.Parameters.AddWithValue("@loc", MCurloc.ToString())
+                    inscmd.Parameters.AddWithValue("@loc", MCurloc)
                     inscmd.Parameters.AddWithValue("@repcode", ds.Tables("aged").Rows(i)("custcode").ToString())
                     inscmd.Parameters.AddWithValue("@name", ds.Tables("cst").Rows(0)("name").ToString.Trim.Replace("'", ""))
                     inscmd.Parameters.AddWithValue("@remarks", "AUTO FREEZE - EXCEEDING " & dayval.Trim & " + DAYS OVERDUE CUSTOMERS FOR AN AMOUNT OF Rs. " & amtval.ToString & "/- AND ABOVE")
@@ -370,7 +369,7 @@ Partial Public Class Ageing210Sch
 
                     instrncmd = Nothing
                     instrncmd = New SqlClient.SqlCommand("insert into freezetrans(opcode,loc,repcode,remarks,frdate,editremarks,status,editdt)values('AUTOFREEZE',@loc,@repcode,@remarks,getdate(),'','FREEZE',NULL)", con)
-                    instrncmd.Parameters.AddWithValue("@loc", MCurloc.ToString())
+                    instrncmd.Parameters.AddWithValue("@loc", MCurloc)
                     instrncmd.Parameters.AddWithValue("@repcode", ds.Tables("aged").Rows(i)("custcode").ToString())
                     instrncmd.Parameters.AddWithValue("@remarks", "AUTO FREEZE - EXCEEDING " & dayval.Trim & " + DAYS OVERDUE CUSTOMERS FOR AN AMOUNT OF Rs. " & amtval.ToString & "/- AND ABOVE")
                     instrncmd.ExecuteNonQuery()
@@ -445,12 +444,12 @@ Partial Public Class Ageing210Sch
                     getda.Fill(ds, "cst1")
                     dayval = ds.Tables("cst1").Rows(0)("ufzdays").ToString
                     delfrz = New SqlClient.SqlCommand("delete freeze where loc=@loc and repcode=@repcode and letternum='AC:4739/15-1-14'", con)
-                    delfrz.Parameters.AddWithValue("@loc", MCurloc.ToString())
+                    delfrz.Parameters.AddWithValue("@loc", MCurloc)
                     delfrz.Parameters.AddWithValue("@repcode", ds.Tables("aged1").Rows(i)("custcode").ToString)
                     delfrz.ExecuteNonQuery()
                     instrncmd = Nothing
                     instrncmd = New SqlClient.SqlCommand("insert into freezetrans(opcode,loc,repcode,remarks,frdate,editremarks,status,editdt)values('AUTOUNFRZ',@loc,@repcode,@remarks,getdate(),'','UNFREEZE',NULL)", con)
-                    instrncmd.Parameters.AddWithValue("@loc", MCurloc.ToString())
+                    instrncmd.Parameters.AddWithValue("@loc", MCurloc)
                     instrncmd.Parameters.AddWithValue("@repcode", ds.Tables("aged1").Rows(i)("custcode").ToString())
                     instrncmd.Parameters.AddWithValue("@remarks", "AUTO UNFREEZE - AS OUTSTANDING AMOUNT IS LESS THAN " & dayval.Trim & " DAYS")
                     instrncmd.ExecuteNonQuery()
@@ -793,15 +792,14 @@ Partial Public Class Ageing210Sch
             For i As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
                 Dim sbutypval As String = ""
                 sbucmd1 = New SqlClient.SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
-                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.Trim)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim)
                 sbuda1 = New SqlClient.SqlDataAdapter(sbucmd1)
                 If Not ds.Tables("sbucode") Is Nothing Then
                     ds.Tables("sbucode").Clear()
                 End If
                 sbuda1.Fill(ds, "sbucode")
                 If ds.Tables("sbucode").Rows.Count > 0 Then
-                    Dim dr As DataRow = Nothing
-                    dr = ds.Tables("division").NewRow()
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
                     dr("name") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim
                     If ds.Tables("sbucode").Rows.Count > 1 Then
                         dr("Fullname") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.ToUpper
@@ -1108,15 +1106,14 @@ Partial Public Class Ageing210Sch
             For i As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
                 Dim sbutypval As String = ""
                 sbucmd1 = New SqlClient.SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
-                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.Trim)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim)
                 sbuda1 = New SqlClient.SqlDataAdapter(sbucmd1)
                 If Not ds.Tables("sbucode") Is Nothing Then
                     ds.Tables("sbucode").Clear()
                 End If
                 sbuda1.Fill(ds, "sbucode")
                 If ds.Tables("sbucode").Rows.Count > 0 Then
-                    Dim dr As DataRow = Nothing
-                    dr = ds.Tables("division").NewRow()
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
                     dr("name") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim
                     If ds.Tables("sbucode").Rows.Count > 1 Then
                         dr("Fullname") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.ToUpper
@@ -1613,15 +1610,14 @@ Partial Public Class Ageing210Sch
             For i As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
                 Dim sbutypval As String = ""
                 sbucmd1 = New SqlClient.SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
-                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.Trim)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim)
                 sbuda1 = New SqlClient.SqlDataAdapter(sbucmd1)
                 If Not ds.Tables("sbucode") Is Nothing Then
                     ds.Tables("sbucode").Clear()
                 End If
                 sbuda1.Fill(ds, "sbucode")
                 If ds.Tables("sbucode").Rows.Count > 0 Then
-                    Dim dr As DataRow = Nothing
-                    dr = ds.Tables("division").NewRow()
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
                     dr("name") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim
                     If ds.Tables("sbucode").Rows.Count > 1 Then
                         dr("Fullname") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.ToUpper
@@ -1884,15 +1880,14 @@ Partial Public Class Ageing210Sch
             For i As Integer = 0 To ds.Tables("divcat").Rows.Count - 1
                 Dim sbutypval As String = ""
                 sbucmd1 = New SqlClient.SqlCommand("select * from sbucode where divcat=@divcat order by code", scon)
-                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.Trim)
+                sbucmd1.Parameters.AddWithValue("@divcat", ds.Tables("divcat").Rows(i)("divcat").ToString.Trim)
                 sbuda1 = New SqlClient.SqlDataAdapter(sbucmd1)
                 If Not ds.Tables("sbucode") Is Nothing Then
                     ds.Tables("sbucode").Clear()
                 End If
                 sbuda1.Fill(ds, "sbucode")
                 If ds.Tables("sbucode").Rows.Count > 0 Then
-                    Dim dr As DataRow = Nothing
-                    dr = ds.Tables("division").NewRow()
+                    Dim dr As DataRow = ds.Tables("division").NewRow()
                     dr("name") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim
                     If ds.Tables("sbucode").Rows.Count > 1 Then
                         dr("Fullname") = ds.Tables("divcat").Rows(i)("divcat").ToString.Trim.ToUpper
