@@ -9,7 +9,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Sub Job01_AutoFreezeFreezesTheOverdueCustomer()
+    Sub AutoFreezeFreezesTheOverdueCustomer()
         Reset()
         Customer("Brnmasters", "C001", "01", 180, 1000, 5000)
         Customer("Brnmasters", "C002", "01", 180, 1000, 5000)
@@ -25,7 +25,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job02_AutoUnfreezeWhenTheDuesWithinUfzdaysEqualTheBalance()
+    Sub AutoUnfreezeWhenTheDuesWithinUfzdaysEqualTheBalance()
         Reset()
         Customer("Brnmasters", "C003", "01", 180, 1000, 2000)
         Customer("Brnmasters", "C004", "01", 180, 1000, 5000)
@@ -49,7 +49,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job03_TheFreezeUnfreezeReportGoesToTheDivision()
+    Sub TheFreezeUnfreezeReportGoesToTheDivision()
         FreezeAndUnfreeze()
         ' Each freezetrans row takes over a second, so the unfreeze step starts seconds after the freeze.
         Query("Brnmasters", "create or replace function slow_row() returns trigger language plpgsql as 'begin perform pg_sleep(1.1); return new; end';" &
@@ -66,7 +66,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job04_TheDaysFreezesAndUnfreezesReachTheOtherBranch()
+    Sub TheDaysFreezesAndUnfreezesReachTheOtherBranch()
         FreezeAndUnfreeze()
         Customer("BR02.Brnmasters", "C001", "02", 180, 1000)
         Customer("BR02.Brnmasters", "C003", "02", 180, 1000)
@@ -77,7 +77,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job05_AdvanceAlertOfTheAccountsThatGoOnHoldWithinTenDays()
+    Sub AdvanceAlertOfTheAccountsThatGoOnHoldWithinTenDays()
         Reset()
         Customer("Brnmasters", "C005", "01", 180, 1000, 4900)
         Insert("Brnmasters", "age_dr", {"01", "C005", DaysAgo(175), "5000"})
@@ -98,7 +98,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job06_StockReturnRequisitionsNotAuthorised()
+    Sub StockReturnRequisitionsNotAuthorised()
         Reset()
         Customer("Brnmasters", "C006", "01", 180, 1000)
         Insert("Brnmasters", "titledet", {"ISBN1", "10", "10"})
@@ -113,7 +113,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job07_AuthorisedStockReturnsWithoutTheirDocument()
+    Sub AuthorisedStockReturnsWithoutTheirDocument()
         Reset()
         Customer("Brnmasters", "C007", "01", 180, 1000)
         Insert("Brnmasters", "titledet", {"ISBN1", "10", "10"})
@@ -129,7 +129,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job08_CustomersWithoutTransactionsFor18MonthsAreFrozen()
+    Sub CustomersWithoutTransactionsFor18MonthsAreFrozen()
         Reset()
         Insert("Brnmasters", "custmast(custcode,offcode,name,typcust)", {"C010", "01", "Idle One", "1"}, {"C011", "01", "Busy One", "1"})
         Insert("Brnmasters2526", "artrans", {"01", "C011", DaysAgo(100)})
@@ -147,7 +147,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job09_ExecutivesApprovalCodesPendingOver180Days()
+    Sub ExecutivesApprovalCodesPendingOver180Days()
         Reset()
         Insert("Brnmasters", "custmast(custcode,offcode,name)", {"E0014", "01", "Exec Four"})
         Insert("Brnmasters", "titledet", {"ISBN1", "10", "10"})
@@ -165,7 +165,7 @@ Public Class JobTests
 
     ' A routine that fails (here on a missing table) logs FAILED, and the run goes on.
     <Fact>
-    Sub Job10_AFailingRoutineLogsFailedAndTheRunGoesOn()
+    Sub AFailingRoutineLogsFailedAndTheRunGoesOn()
         Reset()
         Customer("Brnmasters", "C001", "01", 180, 1000, 5000)
         Insert("Brnmasters", "age_dr", {"01", "C001", DaysAgo(200), "5000"})
@@ -188,7 +188,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job11_TheCentralTablesGatherEveryBranch()
+    Sub TheCentralTablesGatherEveryBranch()
         CrnBranches()
         Run("CRNFreeze.exe")
         Assert.Equal({"C020", "D020"}, Values("CoMasters", "select repcode from FREEZE order by repcode"))
@@ -196,7 +196,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job12_EachBranchFreezesTheCentralCrnsAndLogsItsResult()
+    Sub EachBranchFreezesTheCentralCrnsAndLogsItsResult()
         CrnBranches()
         Insert("CoMasters", "BRNLOC", {"03", "SQLSRV"})
         Run("CRNFreeze.exe")
@@ -212,7 +212,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub Job13_TheCrnFreezeReportGoesOut()
+    Sub TheCrnFreezeReportGoesOut()
         CrnBranches()
         Run("CRNFreeze.exe")
         Dim mail = MailAbout("Hyderabad Branch - CRN Customers (BOOKS)")
